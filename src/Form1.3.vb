@@ -26,7 +26,7 @@ Partial Public Class Form1
 
         If RadioButton_Nieokreslony.Checked Then
             Form_Status_Dodaj_Opis("#PUżyję kontrahenta: !NIEOKREŚLONY!")
-            rKontrahent_KNT = Uzyj_KNT_Nieokreslony(rKontrahent_KNT, Podmiot)
+            rKontrahent_KNT = Uzyj_KNT_Nieokreslony_New(rKontrahent_KNT, Podmiot)
         Else
 
             ' Utworzenie sesji optima.
@@ -133,7 +133,7 @@ Partial Public Class Form1
                 oo()
             Catch ex As Exception
                 Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " & Podmiot.Nazwa1 & " , NIP: " & Podmiot.Nip_Pelny & "|" & "Użyję kontrahenta: !NIEOKREŚLONY!")
-                rKontrahent_KNT = Uzyj_KNT_Nieokreslony(rKontrahent_KNT, Podmiot)
+                rKontrahent_KNT = Uzyj_KNT_Nieokreslony_New(rKontrahent_KNT, Podmiot)
             End Try
         End If
 

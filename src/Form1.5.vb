@@ -486,8 +486,6 @@ Partial Public Class Form1
                         If InStr(linia_Plik, "DOKUMENTYKSEF") > 0 Then
                             tbl_KSEF.Add(New Object() {linia_Plik, New ArrayList})
                             _Dodaj_KSEF = True
-                        Else
-                            tbl_Faktury.Add(New Object() {linia_Plik, New ArrayList})
                         End If
 
                         linia_Plik = fi.ReadLine

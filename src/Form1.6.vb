@@ -196,9 +196,9 @@ Partial Public Class Form1
 
                             Try
 
-                                If mapowanie_FPL.ContainsKey(Dokument.FormaPlatnosci) = True Then
+                                If mapowanie_FPL.ContainsKey(Dokument.FormaPlatnosci.Trim.ToUpper) = True Then
 
-                                    mapowanie_FPL.TryGetValue(Dokument.FormaPlatnosci, zm)
+                                    mapowanie_FPL.TryGetValue(Dokument.FormaPlatnosci.Trim.ToUpper, zm)
 
                                     oo()
 

@@ -284,7 +284,7 @@ Module JK_Obsluga_EPP
 
             For Each row In Ob1
                 Try
-                    Dim Ob2() As String = JK_Bibliotekax_4.JK_Split_String_With_Quotes_Module.JK_Split_String_With_Quotes(row, ","c)
+                    Dim Ob2() As String = JK_Split_String_With_Quotes_Module.JK_Split_String_With_Quotes(row, ","c)
 
                     Dim Poz As New JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class.Pozycja
 
@@ -430,7 +430,7 @@ Module JK_Obsluga_EPP
         Dim Ob1() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(_Dokument_i_Pozycje(1), vbCrLf, StringSplitOptions.RemoveEmptyEntries)
 
         For Each row In Ob1
-            Dim Ob2() As String = JK_Bibliotekax_4.JK_Split_String_With_Quotes_Module.JK_Split_String_With_Quotes(row, ","c)
+            Dim Ob2() As String = JK_Split_String_With_Quotes_Module.JK_Split_String_With_Quotes(row, ","c)
 
             Dim Poz As New JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class.Pozycja
 

@@ -8,7 +8,7 @@ Imports JK_Bibliotekax_4.JK_Module1
 
 Module JK_Split_String_With_Quotes_Module
 
- Function JK_Split_String_With_Quotes(ByVal input_String_HasFieldsEnclosedInQuotes As String) As String()
+ Function JK_Split_String_With_Quotes(ByVal input_String_HasFieldsEnclosedInQuotes As String, ByVal delimiter As String) As String()
 
   ' Returned as-is if parsing throws, so callers get an empty array after the warning.
   Dim vArray() As String = {}
@@ -25,7 +25,7 @@ Module JK_Split_String_With_Quotes_Module
 
    Using vTextFieldParser As New FileIO.TextFieldParser(vMemoryStream)
     vTextFieldParser.TextFieldType = FileIO.FieldType.Delimited
-    vTextFieldParser.Delimiters = New String() {","}
+    vTextFieldParser.Delimiters = New String() {delimiter}
     vTextFieldParser.HasFieldsEnclosedInQuotes = True
 
     'This reads the first line of the text
