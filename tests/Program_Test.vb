@@ -99,7 +99,7 @@ Public Module Program_Test
     ''' </summary>
     Public Sub Otworz_Plik(ByVal plik As String)
         Dim koniec = Kliknij(Okno.Button_Wczytaj)
-        Dim dialog = Czekaj_Na_Okno(Function(f) f.GetType.Name.Contains("FileDialog"))
+        Dim dialog = Czekaj_Na_Okno(Function(f) f.GetType.Name = "DialogForm")
         Na_UI(Sub()
                   Dim przyciski = Kontrolki(dialog).OfType(Of Button).ToList
                   If plik Is Nothing Then

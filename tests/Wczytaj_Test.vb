@@ -1,0 +1,55 @@
+<Collection("Program")>
+Public Class Wczytaj_Test
+
+    Private Function Siatka() As DataTable
+        Return Na_UI(Function() CType(CType(Start().Controls.Find("DGV", True).First, DataGridView).DataSource, DataTable))
+    End Function
+
+    Private Function Przycisk_Importu() As String
+        Return Na_UI(Function() Okno.Button_Zapisz.Text & If(Okno.Button_Zapisz.Enabled, "", " (wyłączony)"))
+    End Function
+
+    <Fact>
+    Public Sub Plik_1_11_Pokazuje_Dokumenty_W_Siatce()
+        Start()
+        Otworz_Plik("biuro_1_11.epp")
+        Assert.Equal("Rozpocznij import, liczba faktur: 5", Przycisk_Importu())
+        Assert.True(Na_UI(Function() Okno.Controls.Find("GroupBox1", True).First.Visible))
+        Dim dokumenty = Siatka().Rows.Cast(Of DataRow).ToDictionary(Function(r) r("nrDokumentu").ToString)
+        Assert.Equal({"FS 1/2024", "FS 2/2024", "FS 3/2024", "FS 4/2024", "KFS 1/2024"}, dokumenty.Keys.OrderBy(Function(k) k))
+        Dim fs1 = dokumenty("FS 1/2024")
+        Assert.Equal("HURTPOL|Hurtownia Hurtpol Sp. z o.o.|5261040828|Polska 00-590 Warszawa ul. Marszałkowska 10|Sprzedaż|Przelew|PLN|TP GTU_01|2",
+                     String.Join("|", {"Knt_Kod", "Knt_Nazwa", "Knt_NIP", "Knt_Adres", "Rejestr", "Fpl", "Waluta", "JPK_V7", "Liczba_pozycji"}.Select(Function(k) fs1(k).ToString)))
+        Assert.Equal({150D, 27D, 177D}, {CDec(fs1("Netto")), CDec(fs1("VAT")), CDec(fs1("Brutto"))})
+        Assert.Equal({#2024-01-31#, #2024-01-31#, #2024-02-14#}, {CDate(fs1("Data_Wystawienia")), CDate(fs1("Data_Operacji")), CDate(fs1("Termin"))})
+        Assert.Equal("5261040828-20240131-0A1B2C3D4E-01 2024-02-01", fs1("Numer_KSeF") & " " & fs1("Data_Repozytorium"))
+        Assert.Equal("DE123456789 EUR TT_WNT", dokumenty("FS 4/2024")("Knt_NIP") & " " & dokumenty("FS 4/2024")("Waluta") & " " & dokumenty("FS 4/2024")("JPK_V7"))
+        Assert.Equal("FS 1/2024", dokumenty("KFS 1/2024")("Korekta"))
+        Assert.Equal("", dokumenty("FS 2/2024")("Numer_KSeF") & dokumenty("FS 2/2024")("JPK_V7"))
+    End Sub
+
+    <Fact>
+    Public Sub Plik_1_05_Liczy_Kazdy_Dokument_Raz()
+        Start()
+        Otworz_Plik("oddzial_1_05.epp")
+        Assert.Equal("Rozpocznij import, liczba faktur: 2", Przycisk_Importu())
+    End Sub
+
+    <Fact>
+    Public Sub Plik_1_05_1_Centrali_Czyta_Stawki_Z_Dalszych_Kolumn()
+        Start()
+        Otworz_Plik("centrala_1_05_1.epp")
+        Assert.Equal("Rozpocznij import, liczba faktur: 2", Przycisk_Importu())
+        Assert.Equal({"FS 1/2024 100,0000 1", "FS 2/2024 200,0000 2"}, Siatka().Rows.Cast(Of DataRow).Select(Function(r) r("nrDokumentu") & " " & r("Netto") & " " & r("Liczba_pozycji")).OrderBy(Function(t) t))
+    End Sub
+
+    <Fact>
+    Public Sub Anulowany_Wybor_Pliku_Nic_Nie_Wczytuje()
+        Start()
+        Otworz_Plik("biuro_1_11.epp")
+        Otworz_Plik(Nothing)
+        Assert.Equal("Rozpocznij import (wyłączony)", Przycisk_Importu())
+        Assert.Equal(0, Sql("SELECT COUNT(*) FROM dbo.JK_Obsluga_EPP_Nag").Rows(0)(0))
+    End Sub
+
+End Class
