@@ -2,7 +2,7 @@
 Public Class Import_Test
 
     Private Function Zapisy_VAT() As Dictionary(Of String, DataRow)
-        Return Sql("SELECT VaN_Dokument, VaN_Rejestr, VaN_PodID, VaN_KntNazwa1, VaN_KntNipKraj, VaN_KntNipE, VaN_Waluta, VaN_Korekta, VaN_KorektaDo, VaN_NrKSeF, VaN_KSeFDataPrzyjecia, VaN_KodyJPK, VaN_DataWys, VaN_Termin, FPl_Nazwa," &
+        Return Sql("SELECT VaN_Dokument, VaN_Rejestr, VaN_PodID, VaN_KntNazwa1, VaN_KntNazwa2, VaN_KntNipKraj, VaN_KntNipE, VaN_Waluta, VaN_Korekta, VaN_KorektaDo, VaN_NrKSeF, VaN_KSeFDataPrzyjecia, VaN_KodyJPK, VaN_DataWys, VaN_Termin, FPl_Nazwa," &
                    " (SELECT COUNT(*) FROM cdn.VatTab WHERE VaT_VaNID = VaN_VaNID) AS Pozycje, (SELECT SUM(VaT_Netto) FROM cdn.VatTab WHERE VaT_VaNID = VaN_VaNID) AS Netto" &
                    " FROM cdn.VatNag LEFT JOIN cdn.FormyPlatnosci ON FPl_FPlId = VaN_FPlId").Rows.Cast(Of DataRow).ToDictionary(Function(r) r("VaN_Dokument").ToString)
     End Function
@@ -25,7 +25,7 @@ Public Class Import_Test
         Dim nowi = Sql("SELECT Knt_KntID, Knt_Kod, Knt_NipKraj, Knt_Nip, Knt_Nazwa1 FROM cdn.Kontrahenci WHERE Knt_KntID > 2").Rows.Cast(Of DataRow).ToDictionary(Function(r) r("Knt_Kod").ToString)
         Assert.Equal({"7770000005", "DE123456789"}, nowi.Keys.OrderBy(Function(k) k))
         Assert.Equal(nowi("7770000005")("Knt_KntID") & "|Sklep Nowak Jan Nowak|gotówka", Opis(zapisy("FS 2/2024"), "VaN_PodID", "VaN_KntNazwa1", "FPl_Nazwa"))
-        Assert.Equal("1|Firma Zły Numer", Opis(zapisy("FS 3/2024"), "VaN_PodID", "VaN_KntNazwa1"))
+        Assert.Equal("1|Firma Zły Numer Przedsiębiorstwo Produkcyjno-Handl|owe Sp. z o.o.", Opis(zapisy("FS 3/2024"), "VaN_PodID", "VaN_KntNazwa1", "VaN_KntNazwa2"))
         Assert.Equal(nowi("DE123456789")("Knt_KntID") & "|DE|123456789|EUR|TT_WNT", Opis(zapisy("FS 4/2024"), "VaN_PodID", "VaN_KntNipKraj", "VaN_KntNipE", "VaN_Waluta", "VaN_KodyJPK"))
         Assert.Equal("2|1|FS 1/2024|-10", Opis(zapisy("KFS 1/2024"), "VaN_PodID", "VaN_Korekta", "VaN_KorektaDo", "Netto"))
         Assert.Contains("Dodano kontrahenta: NOWAK , NIP: 7770000005", status)
@@ -50,9 +50,31 @@ Public Class Import_Test
         Finally
             Na_UI(Sub() CType(Okno.Controls.Find("RadioButton1", True).First, RadioButton).Checked = True)
         End Try
-        Assert.Equal({"FS 1/2024 2 Hurtownia Hurtpol Sp. z o.o.", "FS 2/2024 1 Sklep Nowak Jan Nowak", "FS 3/2024 1 Firma Zły Numer", "FS 4/2024 1 Müller GmbH", "KFS 1/2024 2 Hurtownia Hurtpol Sp. z o.o."},
+        Assert.Equal({"FS 1/2024 2 Hurtownia Hurtpol Sp. z o.o.", "FS 2/2024 1 Sklep Nowak Jan Nowak", "FS 3/2024 1 Firma Zły Numer Przedsiębiorstwo Produkcyjno-Handl", "FS 4/2024 1 Müller GmbH", "KFS 1/2024 2 Hurtownia Hurtpol Sp. z o.o."},
                      Zapisy_VAT().Values.Select(Function(z) z("VaN_Dokument") & " " & z("VaN_PodID") & " " & z("VaN_KntNazwa1")).OrderBy(Function(t) t))
         Assert.Equal(0, Sql("SELECT Knt_KntID FROM cdn.Kontrahenci WHERE Knt_KntID > 2").Rows.Count)
+    End Sub
+
+    ''' <summary>
+    ''' The import logs into the company chosen in the top strip; with none chosen it books nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub Import_Do_Firmy_Wybranej_W_Gornym_Pasku()
+        Wyczysc_Zapisy()
+        Wyczysc_Zapisy("CDN_Firma_Druga")
+        Start()
+        Otworz_Plik("oddzial_1_05.epp")
+        Try
+            Na_UI(Sub() Okno.TSCB_Wielofirmowosc.SelectedIndex = -1)
+            Assert.Contains("Błąd logowania do firmy: ", Importuj())
+            Assert.True(Na_UI(Function() Okno.Button_Zapisz.Enabled))
+            Na_UI(Sub() Okno.TSCB_Wielofirmowosc.Text = "Firma Druga")
+            Importuj()
+        Finally
+            Na_UI(Sub() Okno.TSCB_Wielofirmowosc.Text = "Firma Demo")
+        End Try
+        Assert.Equal(0, Zapisy_VAT().Count)
+        Assert.Equal(2, Sql("SELECT COUNT(*) FROM cdn.VatNag", "CDN_Firma_Druga").Rows(0)(0))
     End Sub
 
     <Fact>

@@ -120,17 +120,17 @@ Public Module Program_Test
     ''' <summary>
     ''' The test's own look into the company database.
     ''' </summary>
-    Public Function Sql(ByVal zapytanie As String) As DataTable
+    Public Function Sql(ByVal zapytanie As String, Optional ByVal baza As String = Nothing) As DataTable
         Dim ustawienia = ConfigurationManager.AppSettings
         Dim wynik As New DataTable
-        Using adapter As New SqlDataAdapter(zapytanie, $"Data Source={ustawienia("SQL_Serwer")};Initial Catalog={ustawienia("SQL_Baza")};User ID={ustawienia("SQL_User")};Password={ustawienia("SQL_Haslo")}")
+        Using adapter As New SqlDataAdapter(zapytanie, $"Data Source={ustawienia("SQL_Serwer")};Initial Catalog={If(baza, ustawienia("SQL_Baza"))};User ID={ustawienia("SQL_User")};Password={ustawienia("SQL_Haslo")}")
             adapter.Fill(wynik)
         End Using
         Return wynik
     End Function
 
-    Public Sub Wyczysc_Zapisy()
-        Sql("DELETE FROM cdn.VatTab" & vbNewLine & "DELETE FROM cdn.VatNag" & vbNewLine & "DELETE FROM cdn.Kontrahenci WHERE Knt_KntID > 2")
+    Public Sub Wyczysc_Zapisy(Optional ByVal baza As String = Nothing)
+        Sql("DELETE FROM cdn.VatTab" & vbNewLine & "DELETE FROM cdn.VatNag" & vbNewLine & "DELETE FROM cdn.Kontrahenci WHERE Knt_KntID > 2", baza)
     End Sub
 
 End Module
