@@ -71,13 +71,16 @@ Public Class Form_Opcje
     Public Sub New(ByVal _Parametry As JK_Struktury.MyApp_Par_Dodatkowe_Class)
         Text = "Ustawienia"
         Size = New Size(720, 120 + 30 * _Parametry.Lista.Count)
-        StartPosition = FormStartPosition.CenterParent
-        Dim tabela As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2, .AutoScroll = True}
+        StartPosition = FormStartPosition.CenterScreen
+        Dim tabela As New TableLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 2}
         tabela.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 60))
         tabela.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 40))
+        Dim wiersz As Integer = 0
         For Each grupa In _Parametry.Lista.GroupBy(Function(p) p.Grupa)
-            tabela.Controls.Add(New Label With {.Text = grupa.Key, .AutoSize = True, .Font = New Font(Font, FontStyle.Bold)})
-            tabela.SetColumnSpan(tabela.Controls(tabela.Controls.Count - 1), 2)
+            Dim naglowek As New Label With {.Text = grupa.Key, .AutoSize = True, .Font = New Font(Font, FontStyle.Bold)}
+            tabela.Controls.Add(naglowek, 0, wiersz)
+            tabela.SetColumnSpan(naglowek, 2)
+            wiersz += 1
             For Each parametr In grupa
                 Dim pole As Control
                 If parametr.Typ = JK_Struktury.MyApp_Par_Dodatkowe_Class.Par_Dodatkowy.MyApp_Par_Dodatkowe_Enum_Typ_Elementow.ComboBox Then
@@ -90,8 +93,9 @@ Public Class Form_Opcje
                 pole.Text = JK_Rejestry.Rejestr_Odczytaj(parametr.Nazwa)
                 pole.Dock = DockStyle.Fill
                 Pola(parametr.Nazwa) = pole
-                tabela.Controls.Add(New Label With {.Text = parametr.Nazwa, .AutoSize = True, .Anchor = AnchorStyles.Left})
-                tabela.Controls.Add(pole)
+                tabela.Controls.Add(New Label With {.Text = parametr.Nazwa, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft}, 0, wiersz)
+                tabela.Controls.Add(pole, 1, wiersz)
+                wiersz += 1
             Next
         Next
         Dim zapisz As New Button With {.Name = "Button_Zapisz", .Text = "Zapisz", .DialogResult = DialogResult.OK, .Dock = DockStyle.Bottom}

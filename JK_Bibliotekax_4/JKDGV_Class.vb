@@ -56,6 +56,8 @@ Public Class JKDGV_Class
                 .DefaultCellStyle.Alignment = lista(i).DGV_CellAlignment
             End With
         Next
+        ' Rows take the height their (wrapped) text needs.
+        DGV.AutoResizeRows()
     End Sub
 
     Public Sub Usun_Filtry_DGV()
