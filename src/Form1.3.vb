@@ -112,8 +112,9 @@ Partial Public Class Form1
                 rKontrahent_KNT.Adres.Kraj = Podmiot.Adres.Kraj
 
                 ' After saving, the record is re-read by its ID through JK_OPT_Sesja, and that
-                ' object is returned.
-                If Podmiot.Nip_Pelny <> "" Then
+                ' object is returned. Only a record added above is saved: the record with ID 1,
+                ' kept when nothing was added, only carries this entity's data in memory.
+                If Podmiot.Nip_Pelny <> "" And (Mozna_Dodawac_Zwykly_Podmiot Or (_Uzyj_Kodu_Jako_Akronimu And Podmiot.Kod.Trim <> "")) Then
                     sesja_KNT.Save()
                     JK_Redukuj_Pamiec()
                     Form_Status_Dodaj_Opis("#ZDodano kontrahenta: " & Podmiot.Kod & " , NIP: " & IIf(Podmiot.Nip_Kraj <> "PL", Podmiot.Nip_Kraj, "") & Podmiot.Nip)

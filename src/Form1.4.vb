@@ -192,6 +192,9 @@ Partial Public Class Form1
                                         Kontrahent = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci"), Kontrahenci).Item(IIf(Kontrah_NIP_Prefix.Trim.ToUpper <> "PL" And Kontrah_NIP_Prefix.Trim <> "", "Knt_NipKraj = '" & Kontrah_NIP_Prefix & "' and ", "") & " Knt_Nip='" & Kontrah_NIP & "' ")
 
                                     End Try
+                                ElseIf Kontrah_NIP = "" Then
+                                    ' With no NIP there is nothing to search by, as in Dodaj_Vat_New.
+                                    Kontrahent = Dodaj_KNT(tbl_Dane_Faktura)
                                 Else
                                     Kontrahent = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci"), Kontrahenci).Item(IIf(Kontrah_NIP_Prefix.Trim.ToUpper <> "PL" And Kontrah_NIP_Prefix.Trim <> "", "Knt_NipKraj = '" & Kontrah_NIP_Prefix & "' and ", "") & " Knt_Nip='" & Kontrah_NIP & "' ")
                                 End If
@@ -240,8 +243,7 @@ Partial Public Class Form1
                                 ' Dates in the file are eight digits, YYYYMMDD, and are rebuilt as
                                 ' YYYY-MM-DD before CDate. When the issue-date column is filled,
                                 ' it sets both the record date and the issue date. A malformed
-                                ' value throws, is only logged at 216, and the document is still
-                                ' saved with whatever dates were set before the failure.
+                                ' value throws, is logged below, and the document is not saved.
                                 vat.DataZap = CDate(Mid(tbl_Dane_Faktura(mapowanie_plikow(4)).ToString.Trim, 1, 4) & "-" & Mid(tbl_Dane_Faktura(mapowanie_plikow(4)).ToString.Trim, 5, 2) & "-" & Mid(tbl_Dane_Faktura(mapowanie_plikow(4)).ToString.Trim, 7, 2))
                                 vat.DataWys = CDate(Mid(tbl_Dane_Faktura(mapowanie_plikow(4)).ToString.Trim, 1, 4) & "-" & Mid(tbl_Dane_Faktura(mapowanie_plikow(4)).ToString.Trim, 5, 2) & "-" & Mid(tbl_Dane_Faktura(mapowanie_plikow(4)).ToString.Trim, 7, 2))
                             Else
@@ -255,6 +257,7 @@ Partial Public Class Form1
 
                         Catch ex2 As Exception
                             Form_Status_Dodaj_Opis("#CBłąd! => " & linia(0).ToString & vbNewLine & ex2.Message)
+                            Throw
                         End Try
 
                         ' The payment form is set here only when the user is not asked for it.

@@ -29,11 +29,12 @@ Partial Public Class Form1
 
             JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
 
+            Dim fi As System.IO.StreamReader = Nothing
             Try
                 ' The file is always decoded as Windows-1250. The code page from INFO is only
                 ' recorded and does not change the decoding.
                 Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding("Windows-1250")
-                Dim fi As New System.IO.StreamReader(OpenFileDialog1.FileName, enc)
+                fi = New System.IO.StreamReader(OpenFileDialog1.FileName, enc)
                 Dim tbl_Towary As New ArrayList
                 ' These locals shadow the form fields of the same names. They are copied to the
                 ' fields only after the re-read succeeds, so a failed load leaves the fields as
@@ -110,9 +111,8 @@ Partial Public Class Form1
                         wycinek = Mid(linia_Plik, InStr(linia_Plik, "[NAGLOWEK]") - 1).Trim()
                         ' Document parsing stops at the last contractor section header, so
                         ' everything from it onward is left out. A file without that exact header
-                        ' and line break makes InStrRev return 0. The Mid length then becomes -1
-                        ' and Mid throws into the outer Catch.
-                        wycinek = Mid(wycinek, 1, InStrRev(wycinek, "[NAGLOWEK]" & vbNewLine & """KONTRAHENCI""") - 1).Trim
+                        ' and line break is parsed to its end.
+                        If InStrRev(wycinek, "[NAGLOWEK]" & vbNewLine & """KONTRAHENCI""") > 0 Then wycinek = Mid(wycinek, 1, InStrRev(wycinek, "[NAGLOWEK]" & vbNewLine & """KONTRAHENCI""") - 1).Trim
 
                         ' Each piece is one section: a header line, then optionally [ZAWARTOSC]
                         ' and its rows. The first header field is the document type.
@@ -191,6 +191,8 @@ Partial Public Class Form1
                                 End If
                             Catch ex As Exception
                                 oo()
+                                ' The 1.05.1 parser has no handler of its own.
+                                Form_Status_Dodaj_Opis("#CBłąd! Pominięto dokument " & _Dokument_VAT.NrDokumentu & " => " & ex.Message, False, "", False, False)
                             End Try
                         Next
 
@@ -201,10 +203,9 @@ Partial Public Class Form1
                             "[ZAWARTOSC]") > 0 Then
                             wycinek = Mid(linia_Plik, InStr(linia_Plik, "[NAGLOWEK]" & vbNewLine & """DOKUMENTYZNACZNIKIJPKVAT""" & vbNewLine & vbNewLine & _
                             "[ZAWARTOSC]") + Len("[NAGLOWEK]" & vbNewLine & """DOKUMENTYZNACZNIKIJPKVAT""" & vbNewLine & vbNewLine & "[ZAWARTOSC]"))
-                            ' This section must be followed by another header. If it comes last,
-                            ' InStr gives 0, Mid gets length -1 and throws into the outer Catch,
-                            ' so the KSeF step below is not reached.
-                            wycinek = Mid(wycinek, 1, InStr(wycinek, "[NAGLOWEK]") - 1).Trim 'znacznik dla oznaczeniowego JPK V7
+                            ' Like the KSeF section below, this one may be the last in the file, so
+                            ' it is cut only when another header follows.
+                            If InStr(wycinek, "[NAGLOWEK]") > 0 Then wycinek = Mid(wycinek, 1, InStr(wycinek, "[NAGLOWEK]") - 1).Trim 'znacznik dla oznaczeniowego JPK V7
                             Dim tablica_JPKV7 As String()
 
 
@@ -215,10 +216,10 @@ Partial Public Class Form1
                                 dane_JPKV7 = JK_Split_String_With_Quotes(wiersz_JPKV7, ",")
                                 Numer_PELNY_JPKV7 = dane_JPKV7(0)
                                 ' Rows are matched to documents only by full number, and the
-                                ' IsNothing check skips a slot that holds no document.
+                                ' IsNothing check skips a row whose document was not read (-1).
                                 Dim ID_Dokumentu As Integer = _Dokumenty_EPP.Oddaj_DokumentID_By_NrPelny(Numer_PELNY_JPKV7)
 
-                                Dim Dokument_VAT As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class = _Dokumenty_EPP.Dokumenty_VAT(ID_Dokumentu)
+                                Dim Dokument_VAT As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class = If(ID_Dokumentu > -1, _Dokumenty_EPP.Dokumenty_VAT(ID_Dokumentu), Nothing)
                                 If IsNothing(Dokument_VAT) = False Then
                                     ' Each column after the number is a fixed flag position.
                                     ' Columns 1 to 14 map to SW through IMP, and columns 15 to 27
@@ -318,7 +319,7 @@ Partial Public Class Form1
                                 Dim Numer_PELNY_KSEF As String = dane_KSEF(0)
                                 Dim ID_Dokumentu As Integer = _Dokumenty_EPP.Oddaj_DokumentID_By_NrPelny(Numer_PELNY_KSEF)
 
-                                Dim Dokument_VAT As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class = _Dokumenty_EPP.Dokumenty_VAT(ID_Dokumentu)
+                                Dim Dokument_VAT As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class = If(ID_Dokumentu > -1, _Dokumenty_EPP.Dokumenty_VAT(ID_Dokumentu), Nothing)
                                 If IsNothing(Dokument_VAT) = False Then
                                     Dokument_VAT.Numer_KSeF = dane_KSEF(1)
                                     ' Characters 1-4, 5-6 and 7-8 of field 3 are rebuilt as
@@ -488,36 +489,40 @@ Partial Public Class Form1
                             _Dodaj_KSEF = True
                         End If
 
-                        linia_Plik = fi.ReadLine
-                        If IsNothing(linia_Plik) = True Then
-                            Exit Do 'wyjscie z pentli po nagloweku
-                        Else
-                            Do
-                                linia_Plik = fi.ReadLine
-                                If IsNothing(linia_Plik) = True Then
-                                    Exit Do 'jak podczas czytania to wyjscie zrobic
-                                ElseIf linia_Plik = "[ZAWARTOSC]" Then
-                                    Do
-                                        linia_Plik = fi.ReadLine
-                                        If IsNothing(linia_Plik) = True Then
-                                            Exit Do 'wyjscie z pentli po nagloweku
-                                        ElseIf linia_Plik <> "" Then
-                                            tbl_Towary_poz.Add(linia_Plik)
-                                        Else
-                                            If _Dodaj_KSEF = True Then
-                                                tbl_KSEF(tbl_KSEF.Count - 1)(1) = tbl_Towary_poz
+                        ' Only a KSeF section reads on; for any other the outer loop looks for
+                        ' the next header itself.
+                        If _Dodaj_KSEF = True Then
+                            linia_Plik = fi.ReadLine
+                            If IsNothing(linia_Plik) = True Then
+                                Exit Do 'wyjscie z pentli po nagloweku
+                            Else
+                                Do
+                                    linia_Plik = fi.ReadLine
+                                    If IsNothing(linia_Plik) = True Then
+                                        Exit Do 'jak podczas czytania to wyjscie zrobic
+                                    ElseIf linia_Plik = "[ZAWARTOSC]" Then
+                                        Do
+                                            linia_Plik = fi.ReadLine
+                                            If IsNothing(linia_Plik) = True Then
+                                                Exit Do 'wyjscie z pentli po nagloweku
+                                            ElseIf linia_Plik <> "" Then
+                                                tbl_Towary_poz.Add(linia_Plik)
                                             Else
-                                                tbl_Faktury(tbl_Faktury.Count - 1)(1) = tbl_Towary_poz
+                                                If _Dodaj_KSEF = True Then
+                                                    tbl_KSEF(tbl_KSEF.Count - 1)(1) = tbl_Towary_poz
+                                                Else
+                                                    tbl_Faktury(tbl_Faktury.Count - 1)(1) = tbl_Towary_poz
+                                                End If
+                                                tbl_Towary_poz = New ArrayList
+                                                Exit Do
                                             End If
-                                            tbl_Towary_poz = New ArrayList
-                                            Exit Do
-                                        End If
-                                    Loop
-                                End If
-                                If linia_Plik = "" Then
-                                    Exit Do
-                                End If
-                            Loop
+                                        Loop
+                                    End If
+                                    If linia_Plik = "" Then
+                                        Exit Do
+                                    End If
+                                Loop
+                            End If
                         End If
 
                         If dane_identyfikacialne_wiersza(0).Replace("""", "") = "TOWARY" Then
@@ -578,6 +583,8 @@ Partial Public Class Form1
                 My.Application.DoEvents()
 
             Catch ex As Exception
+                ' The reader may still hold the temporary copy, which is deleted below.
+                If fi IsNot Nothing Then fi.Close()
                 JK_Progres_Ukryj(JK_Progres)
                 JK_Komunikat(1, 20, "Błąd", ex.Message, "", 1, "", 0, True, -1, DialogResult.OK, -1, "", 0, Nothing)
                 Button_Zapisz.Text = "Rozpocznij import"

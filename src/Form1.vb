@@ -133,12 +133,12 @@ Partial Public Class Form1
         _Uzyj_Kodu_Jako_Akronimu = (JK_Rejestry.Rejestr_Odczytaj("Użyj kodu kontrahenta jako akronimu w Optimie <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK")
 
         ' Each item has the form "EPP name^Optima name" and items are separated by ";". The
-        ' trailing ";" leaves an empty item, which the check below skips. Every non-empty item
-        ' must contain a "^", because para(1) is always read. Example: the default "Zapłata
-        ' gotówką^gotówka;" gives one key, "ZAPŁATA GOTÓWKĄ", mapped to "GOTÓWKA".
+        ' trailing ";" leaves an empty item, which the check below skips, as it skips an item
+        ' without "^". Example: the default "Zapłata gotówką^gotówka;" gives one key, "ZAPŁATA
+        ' GOTÓWKĄ", mapped to "GOTÓWKA".
         Dim MapowaniePole() As String = JK_Rejestry.Rejestr_Odczytaj("Mapowanie formy płatności EPP do formy płatności Optimy", False).ToString.Trim.Split(";")
         For Each pole In MapowaniePole
-            If pole.Trim <> "" Then
+            If pole.Trim <> "" And InStr(pole, "^") > 0 Then
                 Dim para() As String = pole.ToString().Split("^")
                 para(0) = para(0).ToUpper
                 para(1) = para(1).ToUpper

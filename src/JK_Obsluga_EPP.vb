@@ -71,8 +71,7 @@ Module JK_Obsluga_EPP
             $"{IIf(JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Integrated_Security, "Integrated Security=True", $"user id={JK_Bibliotekax_4.Module_JK_Tabele._Serwer_User};password={JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Haslo}")}" &
             $";Connection Timeout={JK_Bibliotekax_4.Module_JK_Tabele._Serwer_SQL_CommandTimeout}"
 
-        ' The grid stays hidden while the rows are built and is shown again only after the batch
-        ' succeeds.
+        ' The grid stays hidden while the rows are built and is shown again when the method ends.
         Form1.DGV.Visible = False
         My.Application.DoEvents()
 
@@ -162,11 +161,12 @@ Module JK_Obsluga_EPP
 
                     ' All collected INSERT statements go to the server in one command on a
                     ' separate connection. That connection uses the same server and database as
-                    ' the shared connection, and its timeout comes from the command timeout
-                    ' setting. If this step fails, the outer handler returns "Błąd!".
+                    ' the shared connection; it and the command take their timeout from the
+                    ' command timeout setting. If this step fails, the outer handler returns "Błąd!".
                     Using sqlcn As New SqlClient.SqlConnection(Tabela)
                         sqlcn.Open()
                         Dim sqlDwh As New SqlClient.SqlCommand(Zapytanie.ToString, sqlcn)
+                        sqlDwh.CommandTimeout = JK_Bibliotekax_4.Module_JK_Tabele._Serwer_SQL_CommandTimeout
                         sqlDwh.ExecuteScalar()
                     End Using
 
@@ -180,6 +180,9 @@ Module JK_Obsluga_EPP
                     JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Błąd! (Zapisz_Dane_Do_Tabel) => " & ex.Message, "", "Ścieżka do plików LOG")
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd! (Zapisz_Dane_Do_Tabel) => " & ex.Message, False, "", False, False)
                     Wynik = "Błąd!"
+                    Form1.DGV.Visible = True
+                    Form_Pusta.SendMessage(Form1.DGV.Handle, &HB, -1, 0) ' Odblokuj rysowanie listingu
+                    Form1.TS_ProgressBar.Visible = False
                     Return Wynik
                 End Try
             End If
@@ -187,8 +190,10 @@ Module JK_Obsluga_EPP
 
 
         My.Application.DoEvents()
-        ' The progress bar is hidden here even when there were no documents to save.
+        ' The progress bar is hidden and the grid shown here even when there were no documents to
+        ' save.
         Form1.TS_ProgressBar.Visible = False
+        Form1.DGV.Visible = True
 
         Return Wynik
     End Function
@@ -198,6 +203,7 @@ Module JK_Obsluga_EPP
     ''' element of _Dokument_i_Pozycje holds the VAT-rate lines, one per CRLF line, with
     ''' comma-separated and quote-aware fields. Any error in the header drops the whole document,
     ''' because the catch at the end skips AddNew. An error in one rate line drops only that line.
+    ''' Both are reported in the status window.
     ''' </summary>
     Public Sub plik_SGT_1_11_biuro_rachunkowe(ByRef _Plik_EPP As JK_Struktury.Plik_EPP_Class, ByRef __Naglowek() As String, ByRef _Dokument As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class, ByRef _Dokument_i_Pozycje() As String)
         Try
@@ -331,6 +337,7 @@ Module JK_Obsluga_EPP
                     _Dokument.Pozycje_AddNew(Poz)
                 Catch ex As Exception
                     JK_Bibliotekax_4.Module_JK_Funkcje.oo()
+                    JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd! Pominięto pozycję dokumentu " & _Dokument.NrDokumentu & ": " & row & " => " & ex.Message, False, "", False, False)
                 End Try
             Next row
 
@@ -342,6 +349,7 @@ Module JK_Obsluga_EPP
 
         Catch ex As Exception
             JK_Bibliotekax_4.Module_JK_Funkcje.oo()
+            JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd! Pominięto dokument " & _Dokument.NrDokumentu & " => " & ex.Message, False, "", False, False)
         End Try
     End Sub
 
@@ -353,11 +361,13 @@ Module JK_Obsluga_EPP
     Public Sub plik_1_05_1_centrala(ByRef _Plik_EPP As JK_Struktury.Plik_EPP_Class, ByRef __Naglowek() As String, ByRef _Dokument As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class, ByRef _Dokument_i_Pozycje() As String)
         ' --- Nagłówek rachunku
         If __Naglowek(0) = "FR" Or __Naglowek(0) = "FS" Or __Naglowek(0) = "RS" Or __Naglowek(0) = "KFS" Or __Naglowek(0) = "KRS" Or __Naglowek(0) = "PA" Then
-            ' Same register rule as in the SGT 1.11 layout: sales codes give 2, everything else
-            ' gives 1.
-            _Dokument.Rejestr = 2
+            ' Same register rule as in the SGT 1.11 layout: sales codes give Sprzedaż and 2,
+            ' everything else Zakup and 1.
+            _Dokument.Rejestr = "Sprzedaż"
+            _Dokument.TypRejestru = 2
         Else  'Przypadek FZ, FW
-            _Dokument.Rejestr = 1
+            _Dokument.Rejestr = "Zakup"
+            _Dokument.TypRejestru = 1
         End If
         _Dokument.NrDokumentu = __Naglowek(0) & " " & __Naglowek(6)
         _Dokument.Identyfikator_Obcy_Dokumentu = __Naglowek(4)
@@ -452,7 +462,8 @@ Module JK_Obsluga_EPP
             End Select
 
 
-            Select Case CDbl(Ob2(15).Replace(".", ","))
+            ' Val reads a text code such as "zw" as 0 instead of throwing.
+            Select Case Val(Ob2(15))
                 Case -1
                     Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.NieDotyczy
                 Case -2

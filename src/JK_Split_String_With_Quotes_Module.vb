@@ -30,7 +30,7 @@ Module JK_Split_String_With_Quotes_Module
 
     'This reads the first line of the text
 
-    vArray = vTextFieldParser.ReadFields()
+    vArray = If(vTextFieldParser.ReadFields(), vArray)
 
     ' Each pass overwrites vArray, so only the last line's fields are returned.
     Do Until vTextFieldParser.EndOfData 'Check to see if we are at the end of the text

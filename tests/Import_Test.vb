@@ -56,6 +56,24 @@ Public Class Import_Test
     End Sub
 
     ''' <summary>
+    ''' With the contractor's code as acronym, a new contractor the ERP refuses to save (wrong NIP)
+    ''' leaves its document on !NIEOKREŚLONY! with the buyer's data.
+    ''' </summary>
+    <Fact>
+    Public Sub Odrzucony_Nowy_Kontrahent_Daje_Nieokreslonego()
+        Wyczysc_Zapisy()
+        Start()
+        Na_UI(Sub() Okno._Uzyj_Kodu_Jako_Akronimu = True)
+        Try
+            Otworz_Plik("biuro_1_11.epp")
+            Assert.Contains("Błąd dodawania kontrahenta: Firma Zły Numer Przedsiębiorstwo Produkcyjno-Handl , NIP: 1234567890", Importuj())
+        Finally
+            Na_UI(Sub() Okno._Uzyj_Kodu_Jako_Akronimu = False)
+        End Try
+        Assert.Equal("1|Firma Zły Numer Przedsiębiorstwo Produkcyjno-Handl", Opis(Zapisy_VAT()("FS 3/2024"), "VaN_PodID", "VaN_KntNazwa1"))
+    End Sub
+
+    ''' <summary>
     ''' The import logs into the company chosen in the top strip; with none chosen it books nothing.
     ''' </summary>
     <Fact>
@@ -74,7 +92,7 @@ Public Class Import_Test
             Na_UI(Sub() Okno.TSCB_Wielofirmowosc.Text = "Firma Demo")
         End Try
         Assert.Equal(0, Zapisy_VAT().Count)
-        Assert.Equal(2, Sql("SELECT COUNT(*) FROM cdn.VatNag", "CDN_Firma_Druga").Rows(0)(0))
+        Assert.Equal(3, Sql("SELECT COUNT(*) FROM cdn.VatNag", "CDN_Firma_Druga").Rows(0)(0))
     End Sub
 
     <Fact>
@@ -98,9 +116,11 @@ Public Class Import_Test
         Otworz_Plik("oddzial_1_05.epp")
         Importuj()
         Dim zapisy = Zapisy_VAT()
-        Assert.Equal({"1/2024", "2/2024"}, zapisy.Keys.OrderBy(Function(k) k))
+        Assert.Equal({"1/2024", "2/2024", "3/2024"}, zapisy.Keys.OrderBy(Function(k) k))
         Assert.Equal("Sprzedaż|2|2024-01-31|2024-02-14|TP|2|150", Opis(zapisy("1/2024"), "VaN_Rejestr", "VaN_PodID", "VaN_DataWys", "VaN_Termin", "VaN_KodyJPK", "Pozycje", "Netto"))
         Assert.Equal("Sklep Nowak Jan Nowak|7770000005|1|100", Opis(zapisy("2/2024"), "VaN_KntNazwa1", "VaN_KntNipE", "Pozycje", "Netto"))
+        ' A buyer with a code and no NIP is not searched for by an empty NIP.
+        Assert.Equal("1|Jan Kowalski|1|40", Opis(zapisy("3/2024"), "VaN_PodID", "VaN_KntNazwa1", "Pozycje", "Netto"))
     End Sub
 
 End Class

@@ -32,9 +32,11 @@ Public Module Program_Test
     Public Function Start() As Form1
         If Okno IsNot Nothing Then Return Okno
         ' A first start: the settings the program registers get their defaults, except the payment
-        ' form, which the import tests take from the mapping.
+        ' form, which the import tests take from the mapping, and the mapping, which holds an item a
+        ' user typed without "^".
         Registry_Od_Nowa()
         JK_Bibliotekax_4.JK_Rejestry.Rejestr_Zapisz("Czy przepisywać formę płatnoći z Kontrahenta", "Nie")
+        JK_Bibliotekax_4.JK_Rejestry.Rejestr_Zapisz("Mapowanie formy płatności EPP do formy płatności Optimy", "Zapłata gotówką^gotówka;karta;")
         Dim watek As New Thread(Sub() GetType(Form1).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {}}))
         watek.SetApartmentState(ApartmentState.STA)
         watek.IsBackground = True

@@ -26,7 +26,7 @@ Public Class Ustawienia_Test
             Czekaj(koniec)
             Otworz_Plik("oddzial_1_05.epp")
             Importuj()
-            Assert.Equal({"FS 1/2024", "FS 2/2024"}, Sql("SELECT VaN_Dokument FROM cdn.VatNag ORDER BY VaN_Dokument").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
+            Assert.Equal({"FS 1/2024", "FS 2/2024", "FS 3/2024"}, Sql("SELECT VaN_Dokument FROM cdn.VatNag ORDER BY VaN_Dokument").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
         Finally
             JK_Bibliotekax_4.JK_Rejestry.Rejestr_Zapisz(Przedrostek, "Nie")
         End Try

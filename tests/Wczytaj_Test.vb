@@ -28,11 +28,43 @@ Public Class Wczytaj_Test
         Assert.Equal("", dokumenty("FS 2/2024")("Numer_KSeF") & dokumenty("FS 2/2024")("JPK_V7"))
     End Sub
 
+    ''' <summary>
+    ''' A file whose sections follow each other without a blank line counts the same.
+    ''' </summary>
     <Fact>
     Public Sub Plik_1_05_Liczy_Kazdy_Dokument_Raz()
         Start()
         Otworz_Plik("oddzial_1_05.epp")
-        Assert.Equal("Rozpocznij import, liczba faktur: 2", Przycisk_Importu())
+        Assert.Equal("Rozpocznij import, liczba faktur: 3", Przycisk_Importu())
+        Dim kodowanie = Text.Encoding.GetEncoding(1250)
+        File.WriteAllText(Path.Combine(Folder_Danych, "bez_odstepow.epp"), File.ReadAllText(Path.Combine(Folder_Danych, "oddzial_1_05.epp"), kodowanie).Replace(vbCrLf & vbCrLf & "[NAGLOWEK]", vbCrLf & "[NAGLOWEK]"), kodowanie)
+        Otworz_Plik("bez_odstepow.epp")
+        Assert.Equal("Rozpocznij import, liczba faktur: 3", Przycisk_Importu())
+    End Sub
+
+    ''' <summary>
+    ''' A document or rate line that can't be read is left out and reported; the rest of the file,
+    ''' with its JPK and KSeF sections, is still read when the contractor section is missing, the
+    ''' JPK section comes last or names the left-out document.
+    ''' </summary>
+    <Fact>
+    Public Sub Plik_1_11_Z_Brakami_Czyta_Reszte_I_Zglasza_Pominiete()
+        Start()
+        Dim kodowanie = Text.Encoding.GetEncoding(1250)
+        Dim czesci = File.ReadAllText(Path.Combine(Folder_Danych, "biuro_1_11.epp"), kodowanie).Split({"[NAGLOWEK]"}, StringSplitOptions.None)
+        czesci(1) = czesci(1).Replace("8.0000,50.00", "8.0000,")
+        czesci(3) = czesci(3).Replace("""Kraków"",20240131000000", """Kraków"",""2024-01-31""")
+        czesci(7) = czesci(7).Replace("""FS 4/2024""", """FS 3/2024"",0,1" & vbCrLf & """FS 4/2024""")
+        File.WriteAllText(Path.Combine(Folder_Danych, "braki.epp"), String.Join("[NAGLOWEK]", {czesci(0), czesci(1), czesci(2), czesci(3), czesci(4), czesci(5), czesci(8).TrimEnd & vbCrLf & vbCrLf, czesci(7).TrimEnd & vbCrLf}), kodowanie)
+        Otworz_Plik("braki.epp")
+        Assert.Equal("Rozpocznij import, liczba faktur: 4", Przycisk_Importu())
+        Dim dokumenty = Siatka().Rows.Cast(Of DataRow).ToDictionary(Function(r) r("nrDokumentu").ToString)
+        Assert.Equal({"FS 1/2024", "FS 2/2024", "FS 4/2024", "KFS 1/2024"}, dokumenty.Keys.OrderBy(Function(k) k))
+        Assert.Equal("1|100,0000|TP GTU_01|5261040828-20240131-0A1B2C3D4E-01", String.Join("|", {"Liczba_pozycji", "Netto", "JPK_V7", "Numer_KSeF"}.Select(Function(k) dokumenty("FS 1/2024")(k).ToString)))
+        Assert.Equal("TT_WNT", dokumenty("FS 4/2024")("JPK_V7"))
+        Dim status = Na_UI(Function() JK_Bibliotekax_4.Module_Form_Status.Form_Status.Lista.Items.Cast(Of Object).Select(Function(l) l.ToString).ToArray)
+        Assert.Contains(status, Function(l) l.StartsWith("Błąd! Pominięto dokument FS 3/2024 => "))
+        Assert.Contains(status, Function(l) l.StartsWith("Błąd! Pominięto pozycję dokumentu FS 1/2024: ""8"",8.0000,,4.00,54.00 => "))
     End Sub
 
     <Fact>
@@ -40,7 +72,7 @@ Public Class Wczytaj_Test
         Start()
         Otworz_Plik("centrala_1_05_1.epp")
         Assert.Equal("Rozpocznij import, liczba faktur: 2", Przycisk_Importu())
-        Assert.Equal({"FS 1/2024 100,0000 1", "FS 2/2024 200,0000 2"}, Siatka().Rows.Cast(Of DataRow).Select(Function(r) r("nrDokumentu") & " " & r("Netto") & " " & r("Liczba_pozycji")).OrderBy(Function(t) t))
+        Assert.Equal({"FS 1/2024 100,0000 1 Sprzedaż", "FS 2/2024 250,0000 3 Sprzedaż"}, Siatka().Rows.Cast(Of DataRow).Select(Function(r) r("nrDokumentu") & " " & r("Netto") & " " & r("Liczba_pozycji") & " " & r("Rejestr")).OrderBy(Function(t) t))
     End Sub
 
     <Fact>
