@@ -128,8 +128,8 @@ Partial Public Class Form1
             For Each linia In tbl_Faktury
                 Try
                     ' Apostrophes and double quotes are stripped before splitting on commas. A
-                    ' comma inside a quoted field therefore splits it into two fields and shifts
-                    ' every later index by one.
+                    ' comma inside a quoted field was already turned into a space when the file was
+                    ' read (Wczytaj_PLIK), so the indices stay in place.
                     tbl_Dane_Faktura = linia(0).ToString.Replace("'", "").Replace(Chr(34), "").Split(",")
 
                     c += 1
