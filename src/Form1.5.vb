@@ -191,7 +191,7 @@ Partial Public Class Form1
                                 End If
                             Catch ex As Exception
                                 oo()
-                                ' The 1.05.1 parser has no handler of its own.
+                                ' A document either parser could not read is left out and reported.
                                 Form_Status_Dodaj_Opis("#CBłąd! Pominięto dokument " & _Dokument_VAT.NrDokumentu & " => " & ex.Message, False, "", False, False)
                             End Try
                         Next

@@ -202,8 +202,8 @@ Module JK_Obsluga_EPP
     ''' Maps one document in the SGT 1.11 layout. Header fields are read by fixed index. The second
     ''' element of _Dokument_i_Pozycje holds the VAT-rate lines, one per CRLF line, with
     ''' comma-separated and quote-aware fields. Any error in the header drops the whole document,
-    ''' because the catch at the end skips AddNew. An error in one rate line drops only that line.
-    ''' Both are reported in the status window.
+    ''' because the catch at the end skips AddNew and hands the error on to the caller, which
+    ''' reports it. An error in one rate line drops only that line, and is reported here.
     ''' </summary>
     Public Sub plik_SGT_1_11_biuro_rachunkowe(ByRef _Plik_EPP As JK_Struktury.Plik_EPP_Class, ByRef __Naglowek() As String, ByRef _Dokument As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class, ByRef _Dokument_i_Pozycje() As String)
         Try
@@ -349,7 +349,7 @@ Module JK_Obsluga_EPP
 
         Catch ex As Exception
             JK_Bibliotekax_4.Module_JK_Funkcje.oo()
-            JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd! Pominięto dokument " & _Dokument.NrDokumentu & " => " & ex.Message, False, "", False, False)
+            Throw
         End Try
     End Sub
 
