@@ -116,8 +116,26 @@ Public Module Program_Test
 
     Public Function Importuj() As String()
         Czekaj(Kliknij(Okno.Button_Zapisz), 120)
+        Return Linie_Statusu()
+    End Function
+
+    ''' <summary>
+    ''' What the status log shows, line by line.
+    ''' </summary>
+    Public Function Linie_Statusu() As String()
         Return Na_UI(Function() JK_Bibliotekax_4.Module_Form_Status.Form_Status.Lista.Items.Cast(Of Object).Select(Function(l) l.ToString).ToArray)
     End Function
+
+    ''' <summary>
+    ''' The sample files are Windows-1250; a test reads one and writes its own variant beside them.
+    ''' </summary>
+    Public Function Czytaj_Plik(ByVal plik As String) As String
+        Return File.ReadAllText(Path.Combine(Folder_Danych, plik), Text.Encoding.GetEncoding(1250))
+    End Function
+
+    Public Sub Zapisz_Plik(ByVal plik As String, ByVal tekst As String)
+        File.WriteAllText(Path.Combine(Folder_Danych, plik), tekst, Text.Encoding.GetEncoding(1250))
+    End Sub
 
     ''' <summary>
     ''' The test's own look into the company database.
