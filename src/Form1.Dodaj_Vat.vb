@@ -37,7 +37,7 @@ Partial Public Class Form1
                 Select Case typ_pliku_EPP(1)
                     Case "1.05.1"
                         ' This version reads the partner field (1) from column 17, the same column
-                        ' read as the NIP at 148. The other layouts use column 11.
+                        ' read as the NIP in the partner lookup. The other layouts use column 11.
                         mapowanie_plikow = {13, 17, 6, 22, 21, 33, 34, 7}
                         'Dodatkowe informacje
                         tabela_dodatkowe_wyszukiwane = {33} 'Termin - domyślnie
@@ -116,7 +116,7 @@ Partial Public Class Form1
         '##############################################################################
 
         Dim c As Integer = 0
-        ' With no documents, nothing is generated and the logout at 537 is skipped; only the
+        ' With no documents, nothing is generated and the logout at the end is skipped; only the
         ' status label is reset.
         If tbl_Faktury.Count > 0 Then
             Form_Status_Dodaj_Opis("Liczba dokumentów do przeniesienia: " & tbl_Faktury.Count)
@@ -148,9 +148,9 @@ Partial Public Class Form1
 
                     'pobranie sesji
                     Try
-                        ' A fresh session is created for each document, and Save at 511 commits
-                        ' only that document. An exception anywhere below jumps to 518, skipping
-                        ' Save, so earlier documents stay booked while this one is dropped.
+                        ' A fresh session is created for each document, and its Save commits only
+                        ' that document. An exception anywhere below jumps to this Try's Catch,
+                        ' skipping Save, so earlier documents stay booked while this one is dropped.
                         JK_OPT_Sesja = JK_OPT_Login.CreateSession
 
                         Dim Kontrah_NIP As String = ""
@@ -186,7 +186,7 @@ Partial Public Class Form1
                                     Try
                                         ' This tries the partner code first. If Item throws, the
                                         ' code retries by NIP, and if that throws too, the catch
-                                        ' at 185 adds a new partner from the file row.
+                                        ' of the lookup adds a new partner from the file row.
                                         Kontrahent = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci"), Kontrahenci).Item("Knt_Kod = '" & tbl_Dane_Faktura(11) & "' ")
                                     Catch nkne As Exception
                                         Kontrahent = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci"), Kontrahenci).Item(IIf(Kontrah_NIP_Prefix.Trim.ToUpper <> "PL" And Kontrah_NIP_Prefix.Trim <> "", "Knt_NipKraj = '" & Kontrah_NIP_Prefix & "' and ", "") & " Knt_Nip='" & Kontrah_NIP & "' ")
@@ -333,7 +333,7 @@ Partial Public Class Form1
                             For Each czlon In linia_JPK(1) 'Kody
                                 Dim kod_tablica_tmp As String() = czlon.ToString.Split(",")
                                 ' The invoice number here is always built as type, a space, then
-                                ' the number. Unlike vat.Dokument at 199, it does not depend on
+                                ' the number. Unlike vat.Dokument above, it does not depend on
                                 ' the prefix setting, so tbl_JPK_V7 entries must carry the type
                                 ' prefix.
                                 If kod_tablica_tmp(0).Replace(Chr(34), "") = (tbl_Dane_Faktura(0).Trim & " " & IIf(tbl_Dane_Faktura(0).Trim = "FZ", tbl_Dane_Faktura(4).ToString.Trim, tbl_Dane_Faktura(mapowanie_plikow(2)).ToString.Trim)).Replace(Chr(34), "") Then 'jeżeli numer faktury się zgadza to jest wymagana aktualizacja
