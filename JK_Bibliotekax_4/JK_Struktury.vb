@@ -29,7 +29,7 @@ Public Module JK_Struktury
     ''' </summary>
     Public Enum StawkaVAT_Flaga_Enum
         Zagrannica = 2
-        Load = 2
+        OSS = 2
         NieDotyczy = 4
     End Enum
 

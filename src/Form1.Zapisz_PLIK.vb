@@ -189,16 +189,17 @@ Partial Public Class Form1
                         End Try
 
                         ' The payment method is set here only when the user is not being asked for
-                        ' it. A missing or unknown mapping leaves zm empty, which becomes przelew.
+                        ' it. A missing or unknown mapping leaves vat_FPL empty, which becomes
+                        ' przelew.
                         If czy_pytac_FPL = False Then
 
-                            Dim zm As String = ""
+                            Dim vat_FPL As String = ""
 
                             Try
 
                                 If mapowanie_FPL.ContainsKey(Dokument.FormaPlatnosci.Trim.ToUpper) = True Then
 
-                                    mapowanie_FPL.TryGetValue(Dokument.FormaPlatnosci.Trim.ToUpper, zm)
+                                    mapowanie_FPL.TryGetValue(Dokument.FormaPlatnosci.Trim.ToUpper, vat_FPL)
 
                                     oo()
 
@@ -220,27 +221,27 @@ Partial Public Class Form1
 
                             End Try
 
-                            If zm = "" Then
+                            If vat_FPL = "" Then
 
                                 Form_Status_Dodaj_Opis("#PBrak mapowania formy płatności (" & Dokument.FormaPlatnosci & ") użyję: przelew!")
 
-                                zm = "przelew"
+                                vat_FPL = "przelew"
 
                             End If
 
-                            Vat.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='" & Replace(zm, "'", "''") & "'")
+                            Vat.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='" & Replace(vat_FPL, "'", "''") & "'")
 
                         End If
 
                         If Dokument.Waluta.Trim.ToUpper <> "PLN" Then
 
-                            Dim waluta1 As CDNHeal.Waluta 'ustawienie waluty jest konieczne ze wzgledu na sterowanie kursem
+                            Dim waluta As CDNHeal.Waluta 'ustawienie waluty jest konieczne ze wzgledu na sterowanie kursem
 
-                            waluta1 = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & Replace(Dokument.Waluta.Trim.ToUpper, "'", "''") & "'")
+                            waluta = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & Replace(Dokument.Waluta.Trim.ToUpper, "'", "''") & "'")
 
-                            Vat.Waluta = waluta1
+                            Vat.Waluta = waluta
 
-                            Vat.WalutaDoVAT = waluta1
+                            Vat.WalutaDoVAT = waluta
 
                             ' Called after both currency fields are assigned, so the recalculation
                             ' sees the new currency.

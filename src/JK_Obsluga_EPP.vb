@@ -57,7 +57,7 @@ Module JK_Obsluga_EPP
         ' The result is "Brak danych." when there are no documents, "OK" after the batch runs, and
         ' "Błąd!" when the outer handler catches an error.
         Dim Wynik As String = "Brak danych."
-        Dim Tabela As String = ""
+        Dim Polaczenie As String = ""
 
         Dim Baza As String = ""
 
@@ -67,7 +67,7 @@ Module JK_Obsluga_EPP
 
         ' IIf picks Windows authentication when it is enabled, and otherwise the stored user and
         ' password.
-        Tabela = $"Data Source={JK_Bibliotekax_4.Module_JK_Tabele._Serwer};Initial Catalog={Baza};" &
+        Polaczenie = $"Data Source={JK_Bibliotekax_4.Module_JK_Tabele._Serwer};Initial Catalog={Baza};" &
             $"{IIf(JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Integrated_Security, "Integrated Security=True", $"user id={JK_Bibliotekax_4.Module_JK_Tabele._Serwer_User};password={JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Haslo}")}" &
             $";Connection Timeout={JK_Bibliotekax_4.Module_JK_Tabele._Serwer_SQL_CommandTimeout}"
 
@@ -163,11 +163,11 @@ Module JK_Obsluga_EPP
                     ' separate connection. That connection uses the same server and database as
                     ' the shared connection; it and the command take their timeout from the
                     ' command timeout setting. If this step fails, the outer handler returns "Błąd!".
-                    Using sqlcn As New SqlClient.SqlConnection(Tabela)
+                    Using sqlcn As New SqlClient.SqlConnection(Polaczenie)
                         sqlcn.Open()
-                        Dim sqlDwh As New SqlClient.SqlCommand(Zapytanie.ToString, sqlcn)
-                        sqlDwh.CommandTimeout = JK_Bibliotekax_4.Module_JK_Tabele._Serwer_SQL_CommandTimeout
-                        sqlDwh.ExecuteScalar()
+                        Dim sqlcmd As New SqlClient.SqlCommand(Zapytanie.ToString, sqlcn)
+                        sqlcmd.CommandTimeout = JK_Bibliotekax_4.Module_JK_Tabele._Serwer_SQL_CommandTimeout
+                        sqlcmd.ExecuteScalar()
                     End Using
 
                     Form1.DGV.Visible = True
@@ -286,18 +286,18 @@ Module JK_Obsluga_EPP
 
             _Dokument.Podmiot.Adres.Kraj = __Naglowek(59)
 
-            Dim Ob1() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(_Dokument_i_Pozycje(1), vbCrLf, StringSplitOptions.RemoveEmptyEntries)
+            Dim Linie_Pozycji() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(_Dokument_i_Pozycje(1), vbCrLf, StringSplitOptions.RemoveEmptyEntries)
 
-            For Each row In Ob1
+            For Each row In Linie_Pozycji
                 Try
-                    Dim Ob2() As String = JK_Split_String_With_Quotes_Module.JK_Split_String_With_Quotes(row, ","c)
+                    Dim Pola_Pozycji() As String = JK_Split_String_With_Quotes_Module.JK_Split_String_With_Quotes(row, ","c)
 
                     Dim Poz As New JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class.Pozycja
 
                     ' In this layout the rate text is in field 0. The named codes zw, ex, ue, npo
                     ' and oo give rate 0. Any other value is parsed as a number, so "23.00"
                     ' becomes 23.
-                    Select Case Ob2(0)
+                    Select Case Pola_Pozycji(0)
                         Case "zw"
                             Poz.StawkaVAT = 0
                         Case "ex"
@@ -309,13 +309,13 @@ Module JK_Obsluga_EPP
                         Case "oo"
                             Poz.StawkaVAT = 0
                         Case Else
-                            Poz.StawkaVAT = CDbl(Ob2(0).Replace(".", ","))
+                            Poz.StawkaVAT = CDbl(Pola_Pozycji(0).Replace(".", ","))
                     End Select
 
 
-                    ' Field 1 carries a rate flag. -1 maps to NieDotyczy and -4 to Load. Every
+                    ' Field 1 carries a rate flag. -1 maps to NieDotyczy and -4 to OSS. Every
                     ' other value, listed or not, maps to Zagrannica.
-                    Select Case CDbl(Ob2(1).Replace(".", ","))
+                    Select Case CDbl(Pola_Pozycji(1).Replace(".", ","))
                         Case -1
                             Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.NieDotyczy
                         Case -2
@@ -323,16 +323,16 @@ Module JK_Obsluga_EPP
                         Case -3
                             Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Zagrannica
                         Case -4
-                            Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Load
+                            Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.OSS
                         Case -5
                             Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Zagrannica
                         Case Else
                             Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Zagrannica
                     End Select
                     ' ---
-                    Poz.Netto = CDbl(Ob2(2).Replace(".", ","))
-                    Poz.VAT = CDbl(Ob2(3).Replace(".", ","))
-                    Poz.Brutto = CDbl(Ob2(4).Replace(".", ","))
+                    Poz.Netto = CDbl(Pola_Pozycji(2).Replace(".", ","))
+                    Poz.VAT = CDbl(Pola_Pozycji(3).Replace(".", ","))
+                    Poz.Brutto = CDbl(Pola_Pozycji(4).Replace(".", ","))
 
                     _Dokument.Pozycje_AddNew(Poz)
                 Catch ex As Exception
@@ -437,33 +437,33 @@ Module JK_Obsluga_EPP
 
         _Dokument.Podmiot.Adres.Kraj = __Naglowek(59)
 
-        Dim Ob1() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(_Dokument_i_Pozycje(1), vbCrLf, StringSplitOptions.RemoveEmptyEntries)
+        Dim Linie_Pozycji() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(_Dokument_i_Pozycje(1), vbCrLf, StringSplitOptions.RemoveEmptyEntries)
 
-        For Each row In Ob1
-            Dim Ob2() As String = JK_Split_String_With_Quotes_Module.JK_Split_String_With_Quotes(row, ","c)
+        For Each row In Linie_Pozycji
+            Dim Pola_Pozycji() As String = JK_Split_String_With_Quotes_Module.JK_Split_String_With_Quotes(row, ","c)
 
             Dim Poz As New JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class.Pozycja
 
             ' Here the rate code is in field 15, and only zw and npo force rate 0. Every other
             ' code takes the numeric rate from field 0.
-            Select Case Ob2(15)
+            Select Case Pola_Pozycji(15)
                 Case "zw"
                     Poz.StawkaVAT = 0
                 Case "ex"
-                    Poz.StawkaVAT = CDbl(Ob2(0).Replace(".", ","))
+                    Poz.StawkaVAT = CDbl(Pola_Pozycji(0).Replace(".", ","))
                 Case "ue"
-                    Poz.StawkaVAT = CDbl(Ob2(0).Replace(".", ","))
+                    Poz.StawkaVAT = CDbl(Pola_Pozycji(0).Replace(".", ","))
                 Case "npo"
                     Poz.StawkaVAT = 0
                 Case "oo"
-                    Poz.StawkaVAT = CDbl(Ob2(0).Replace(".", ","))
+                    Poz.StawkaVAT = CDbl(Pola_Pozycji(0).Replace(".", ","))
                 Case Else
-                    Poz.StawkaVAT = CDbl(Ob2(0).Replace(".", ","))
+                    Poz.StawkaVAT = CDbl(Pola_Pozycji(0).Replace(".", ","))
             End Select
 
 
             ' Val reads a text code such as "zw" as 0 instead of throwing.
-            Select Case Val(Ob2(15))
+            Select Case Val(Pola_Pozycji(15))
                 Case -1
                     Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.NieDotyczy
                 Case -2
@@ -471,15 +471,15 @@ Module JK_Obsluga_EPP
                 Case -3
                     Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Zagrannica '"zraniczne"
                 Case -4
-                    Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Load '"OSS, IRU"
+                    Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.OSS '"OSS, IRU"
                 Case -5
                     Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Zagrannica '"zraniczne"
                 Case Else
                     Poz.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Zagrannica '"zraniczne"
             End Select
-            Poz.Netto = CDbl(Ob2(16).Replace(".", ","))
-            Poz.VAT = CDbl(Ob2(17).Replace(".", ","))
-            Poz.Brutto = CDbl(Ob2(18).Replace(".", ","))
+            Poz.Netto = CDbl(Pola_Pozycji(16).Replace(".", ","))
+            Poz.VAT = CDbl(Pola_Pozycji(17).Replace(".", ","))
+            Poz.Brutto = CDbl(Pola_Pozycji(18).Replace(".", ","))
 
             _Dokument.Pozycje_AddNew(Poz)
         Next row
