@@ -17,7 +17,7 @@ Public Class Form_Pusta
     Public _Wspolpraca_Z_Optima As Boolean = False
     Public _Sprawdzac_Wersje As Boolean = False
 
-    Private Const WM_SETREDRAW As Integer = &HB
+    Public Const WM_SETREDRAW As Integer = &HB
 
     Public Sub New()
         SS_Gorny.Items.Add(New ToolStripStatusLabel("Firma:"))

@@ -187,16 +187,16 @@ Partial Public Class Form1
                                         ' This tries the partner code first. If Item throws, the
                                         ' code retries by NIP, and if that throws too, the catch
                                         ' of the lookup adds a new partner from the file row.
-                                        Kontrahent = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci"), Kontrahenci).Item("Knt_Kod = '" & tbl_Dane_Faktura(11) & "' ")
+                                        Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod = '" & tbl_Dane_Faktura(11) & "' ")
                                     Catch nkne As Exception
-                                        Kontrahent = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci"), Kontrahenci).Item(IIf(Kontrah_NIP_Prefix.Trim.ToUpper <> "PL" And Kontrah_NIP_Prefix.Trim <> "", "Knt_NipKraj = '" & Kontrah_NIP_Prefix & "' and ", "") & " Knt_Nip='" & Kontrah_NIP & "' ")
+                                        Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item(IIf(Kontrah_NIP_Prefix.Trim.ToUpper <> "PL" And Kontrah_NIP_Prefix.Trim <> "", "Knt_NipKraj = '" & Kontrah_NIP_Prefix & "' and ", "") & " Knt_Nip='" & Kontrah_NIP & "' ")
 
                                     End Try
                                 ElseIf Kontrah_NIP = "" Then
                                     ' With no NIP there is nothing to search by, as in Dodaj_Vat_New.
                                     Kontrahent = Dodaj_KNT(tbl_Dane_Faktura)
                                 Else
-                                    Kontrahent = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci"), Kontrahenci).Item(IIf(Kontrah_NIP_Prefix.Trim.ToUpper <> "PL" And Kontrah_NIP_Prefix.Trim <> "", "Knt_NipKraj = '" & Kontrah_NIP_Prefix & "' and ", "") & " Knt_Nip='" & Kontrah_NIP & "' ")
+                                    Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item(IIf(Kontrah_NIP_Prefix.Trim.ToUpper <> "PL" And Kontrah_NIP_Prefix.Trim <> "", "Knt_NipKraj = '" & Kontrah_NIP_Prefix & "' and ", "") & " Knt_Nip='" & Kontrah_NIP & "' ")
                                 End If
 
                                 oo()
@@ -263,7 +263,6 @@ Partial Public Class Form1
                         ' The payment form is set here only when the user is not asked for it.
                         If czy_pytac_FPL = False Then
                             Dim vat_FPL As String = ""                  'Forma płatności
-                            Dim maping_ok As Boolean = True         'Domyślna wartość
                             Dim oznaczenie_wartosci As String = tbl_Dane_Faktura(mapowanie_plikow(5)).ToString.Trim.ToUpper '33-Termin
                             ' The extra search column is 33 or 57 depending on the file version.
                             Dim oznaczenie_wartosci_2 As String = tbl_Dane_Faktura(tabela_dodatkowe_wyszukiwane(0)).ToString.Trim.ToUpper '57-Termin
@@ -510,7 +509,7 @@ Partial Public Class Form1
                                     If CDbl(tbl_Dane_Ozn(tabela_dodatkowe_komorki(1)).ToString.Replace(".", ",")) <> CDbl(tbl_Dane_Ozn(dodatkowa_do_korekty_from(0)).ToString.Replace(".", ",")) Or CDbl(tbl_Dane_Ozn(tabela_dodatkowe_komorki(2)).ToString.Replace(".", ",")) <> CDbl(tbl_Dane_Ozn(dodatkowa_do_korekty_from(1)).ToString.Replace(".", ",")) Then
                                         el_vat = vat.Elementy.AddNew()
                                         Dim stawka As String = tbl_Dane_Ozn(tabela_dodatkowe_komorki(0)).ToString.ToUpper
-                                        Select Case stawka.ToString.ToUpper
+                                        Select Case stawka
                                             ' The match is on the raw text, so "-3.0000" must
                                             ' appear exactly as written. "UE" and this value both
                                             ' become a 0 rate flagged as taxed, not exempt.
@@ -545,7 +544,7 @@ Partial Public Class Form1
                                     'bez drugiej tabeli
                                     el_vat = vat.Elementy.AddNew()
                                     Dim stawka As String = tbl_Dane_Ozn(tabela_dodatkowe_komorki(0)).ToString.ToUpper
-                                    Select Case stawka.ToString.ToUpper
+                                    Select Case stawka
                                         Case "UE", "-3.0000"
                                             el_vat.Stawka = 0
                                             el_vat.Flaga = CDNRVAT.EStawkaFlaga.estfPodatekOpodatkowany
@@ -570,7 +569,7 @@ Partial Public Class Form1
                                 'sprzedaż
                                 el_vat = vat.Elementy.AddNew()
                                 Dim stawka As String = tbl_Dane_Ozn(tabela_dodatkowe_komorki(0)).ToString.ToUpper
-                                Select Case stawka.ToString.ToUpper
+                                Select Case stawka
                                     Case "UE", "-3.0000"
                                         el_vat.Stawka = 0
                                         el_vat.Flaga = CDNRVAT.EStawkaFlaga.estfPodatekOpodatkowany

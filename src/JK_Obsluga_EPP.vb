@@ -82,9 +82,9 @@ Module JK_Obsluga_EPP
                     Form1.TSL_Status.Text = "Wczytywanie danych..."
                     My.Application.DoEvents()
 
-                    ' Message &HB is WM_SETREDRAW. wParam 0 stops the grid from painting during
-                    ' the load, and the call further down with -1 turns painting back on.
-                    Form_Pusta.SendMessage(Form1.DGV.Handle, &HB, 0, 0) ' Zablokuj rysowanie listingu
+                    ' WM_SETREDRAW with wParam 0 stops the grid from painting during the load,
+                    ' and the call further down with -1 turns painting back on.
+                    Form_Pusta.SendMessage(Form1.DGV.Handle, Form_Pusta.WM_SETREDRAW, 0, 0) ' Zablokuj rysowanie listingu
                     My.Application.DoEvents()
 
                     ' The table is cleared again right before the batch, so rows from an earlier
@@ -171,7 +171,7 @@ Module JK_Obsluga_EPP
                     End Using
 
                     Form1.DGV.Visible = True
-                    Form_Pusta.SendMessage(Form1.DGV.Handle, &HB, -1, 0) ' Odblokuj rysowanie listingu
+                    Form_Pusta.SendMessage(Form1.DGV.Handle, Form_Pusta.WM_SETREDRAW, -1, 0) ' Odblokuj rysowanie listingu
                     Form1.TSL_Status.Text = ""
                     My.Application.DoEvents()
 
@@ -181,7 +181,7 @@ Module JK_Obsluga_EPP
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd! (Zapisz_Dane_Do_Tabel) => " & ex.Message, False, "", False, False)
                     Wynik = "Błąd!"
                     Form1.DGV.Visible = True
-                    Form_Pusta.SendMessage(Form1.DGV.Handle, &HB, -1, 0) ' Odblokuj rysowanie listingu
+                    Form_Pusta.SendMessage(Form1.DGV.Handle, Form_Pusta.WM_SETREDRAW, -1, 0) ' Odblokuj rysowanie listingu
                     Form1.TS_ProgressBar.Visible = False
                     Return Wynik
                 End Try
@@ -371,7 +371,6 @@ Module JK_Obsluga_EPP
         End If
         _Dokument.NrDokumentu = __Naglowek(0) & " " & __Naglowek(6)
         _Dokument.Identyfikator_Obcy_Dokumentu = __Naglowek(4)
-        _Dokument.NrDokumentu = __Naglowek(0) & " " & __Naglowek(6)
         _Dokument.KorektaDo = __Naglowek(7)
         _Dokument.Korekta = IIf(_Dokument.KorektaDo.Trim <> "", JK_Bibliotekax_4.JK_Struktury._Tak_Nie.TAK, JK_Bibliotekax_4.JK_Struktury._Tak_Nie.NIE)
 
