@@ -82,7 +82,7 @@ Partial Public Class Form1
                     plik_Epp_INFO_Class.Opis_magazynu = pola_INFO.ElementAt(13)
                     plik_Epp_INFO_Class.Analityka_magazynu = pola_INFO.ElementAt(14)
                     ' Only the exact text "1" gives True.
-                    plik_Epp_INFO_Class.Dane_z_okresu = IIf(pola_INFO.ElementAt(15) = "1", True, False)
+                    plik_Epp_INFO_Class.Dane_z_okresu = (pola_INFO.ElementAt(15) = "1")
                     plik_Epp_INFO_Class.Poczatek_okresu = plik_Epp_Class.DataSGT_to_Date(pola_INFO.ElementAt(16))
                     plik_Epp_INFO_Class.Koniec_okresu = plik_Epp_Class.DataSGT_to_Date(pola_INFO.ElementAt(17))
                     plik_Epp_INFO_Class.Kto_wykonal_komunikacje = pola_INFO.ElementAt(18)
@@ -90,7 +90,7 @@ Partial Public Class Form1
                     plik_Epp_INFO_Class.Panstwo = pola_INFO.ElementAt(20)
                     plik_Epp_INFO_Class.Prefiks_panstwa_UE = pola_INFO.ElementAt(21)
                     plik_Epp_INFO_Class.NIP_unijny_nadawcy = pola_INFO.ElementAt(22)
-                    plik_Epp_INFO_Class.Czy_nadawca_jest_unijny = IIf(pola_INFO.ElementAt(23) = "1", True, False)
+                    plik_Epp_INFO_Class.Czy_nadawca_jest_unijny = (pola_INFO.ElementAt(23) = "1")
                     plik_Epp_Class.INFO = plik_Epp_INFO_Class
 
                     ' These are kept in fields because the button caption at the end needs them
@@ -131,7 +131,7 @@ Partial Public Class Form1
 
                                 Select Case naglowek_tabela(0)
 
-                                    Case = "FR", "FS", "RS", "KFS", "KRS", "PA", "FZ", "RZ", "KFZ", "KRZ"
+                                    Case "FR", "FS", "RS", "KFS", "KRS", "PA", "FZ", "RZ", "KFZ", "KRZ"
                                         ' A header with no [ZAWARTOSC] part is logged and skipped
                                         ' instead of being parsed.
                                         If naglowek_zawartosc_DATA_tabela.Length > 1 Then

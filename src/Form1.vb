@@ -152,7 +152,7 @@ Partial Public Class Form1
         ' Only the value "1" turns NIP checking on. If the company has no such row,
         ' sprawdzanie_NIP keeps its default of True.
         Dim tbl_VAT = Module_JK_Tabele.Tabela_Select("Fir_Wartosc", "cdn.Firma", "fir_numer=1494", "", False, 0)
-        If tbl_VAT.Rows.Count > 0 Then sprawdzanie_NIP = IIf(tbl_VAT.Rows(0)("Fir_Wartosc") = "1", True, False)
+        If tbl_VAT.Rows.Count > 0 Then sprawdzanie_NIP = (tbl_VAT.Rows(0)("Fir_Wartosc") = "1")
 
 
         '-------------------------------------------
